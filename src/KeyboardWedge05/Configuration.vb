@@ -1,7 +1,7 @@
 Imports Westwind.Utilities.Configuration
-Imports RenleTro
-Imports RenleTro.Logger
-Imports Northern = RenleTro.Logger.AppLogger
+Imports NorthernApex
+Imports NorthernApex.Logger
+Imports Northern = NorthernApex.Logger.AppLogger
 
 Namespace KeyboardWedge05
 Public Class AppConfig
@@ -28,7 +28,8 @@ Public Class AppConfig
     Const DFLT_READER_SESSION As String = "Session1"
 
     Const DFLT_ANT_TX_PWR As Double = 22.0#
-    Const DFLT_ANT_RX_SENS As Integer = -70
+    ' A positive magnitude: frmMain negates it, so 70 sets the reader to -70 dBm.
+    Const DFLT_ANT_RX_SENS As Integer = 70
 
     Const DFLT_COM_PORT As String = "COM1"
 
@@ -178,6 +179,13 @@ End Class
 Public Class App
     Public Shared Property Configuration As AppConfig
 
+    ''' <summary>True only while a debugger is attached; then frmMain creates no reader.</summary>
+    Public Shared ReadOnly Property IsDebugMode As Boolean
+        Get
+            Return System.Diagnostics.Debugger.IsAttached
+        End Get
+    End Property
+
     Public Shared ReadOnly Property CommonAppDataPath As String
         Get
             Return ApplicationStorage.AppPathHelper.DataFolderPath()
@@ -209,6 +217,7 @@ Public Class App
             ' This logs only after recovery succeeds.
             Northern.LogMsgUncond(LogLevel.CRITICAL, "The Application Config was Corrupt! ({Exception}) It was deleted and new one created.", ex)
         End Try
+        Northern.VerboseLoggingEnabled = Configuration.VerboseLoggingEnabled
     End Sub
 
 End Class
