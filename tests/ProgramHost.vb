@@ -6,7 +6,7 @@ Imports System.Threading
 
 ''' <summary>
 ''' Runs KeyboardWedge05 in an AppDomain of its own, so that App's shared constructor runs afresh,
-''' and its settings in the program's settings folder.
+''' and writes its settings in the program's settings folder.
 ''' </summary>
 Public Class ProgramHost
     Implements IDisposable
@@ -19,11 +19,14 @@ Public Class ProgramHost
     ''' <summary>The program's side, inside its AppDomain.</summary>
     Public ReadOnly Program As ProgramProbe
 
-    ''' <summary>Empties the settings folder and writes a settings file holding these keys and values.</summary>
+    ''' <summary>
+    ''' Empties the settings folder and writes a settings file holding these keys and values, and the
+    ''' reader address 127.0.0.1, where the test plays the reader.
+    ''' </summary>
     Public Shared Sub WriteSettings(ParamArray keysAndValues() As String)
         If Directory.Exists(SettingsFolder) Then Directory.Delete(SettingsFolder, True)
         Directory.CreateDirectory(SettingsFolder)
-        Dim adds As String = ""
+        Dim adds As String = "<add key=""Impinj_Reader_Address"" value=""127.0.0.1"" />"
         For i = 0 To keysAndValues.Length - 1 Step 2
             adds &= $"<add key=""{keysAndValues(i)}"" value=""{keysAndValues(i + 1)}"" />"
         Next

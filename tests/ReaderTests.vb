@@ -5,9 +5,10 @@ Imports ProgramHost
 Public Class ReaderTests
     <Fact>
     Public Sub ConnectsOnceTheReaderListensAndSendsTheConfiguration()
-        WriteSettings("Impinj_Reader_Address", "127.0.0.1", "RFID_ReaderMode", "NoSuchMode", "RFID_Session", "Session2",
+        WriteSettings("RFID_ReaderMode", "NoSuchMode", "RFID_Session", "Session2",
                       "RFID_SearchMode", "Single_Target", "Ant1TxPower_dBm", "25.5", "Ant1RxSens_dBm", "60")
         Using host = Start()
+            Assert.True(WaitFor(Function() host.Program.Label("lblReaderStatus") IsNot Nothing))
             Thread.Sleep(1000)
             Assert.Equal("Reader: Disconnected on Red", host.Program.Label("lblReaderStatus"))
             Using reader As New FakeReader()
@@ -21,7 +22,7 @@ Public Class ReaderTests
 
     <Fact>
     Public Sub ReadingStartsByItselfAndAgainAfterAFault()
-        WriteSettings("Impinj_Reader_Address", "127.0.0.1")
+        WriteSettings()
         Using host = Start()
             Assert.True(WaitFor(Function() host.Program.Label("lblReaderState") = "State: Disconnected on Red"))
             Using reader As New FakeReader()
@@ -42,7 +43,7 @@ Public Class ReaderTests
 
     <Fact>
     Public Sub TypesTheNumberOfEachNewTagOnce()
-        WriteSettings("Impinj_Reader_Address", "127.0.0.1")
+        WriteSettings()
         Using reader As New FakeReader(), host = Start()
             reader.Accept()
             Assert.True(WaitFor(Function() host.Program.Label("lblReaderState") = "State: Scanning on DarkGreen"))

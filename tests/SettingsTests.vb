@@ -4,8 +4,8 @@ Imports ProgramHost
 Public Class SettingsTests
     <Fact>
     Public Sub FirstStartWritesTheDefaultsAndTheNextStartReadsAnEditBack()
-        ' The reader address is the one setting given: the stand-in reader listens on this machine.
-        WriteSettings("Impinj_Reader_Address", "127.0.0.1")
+        ' The reader address is the one setting given.
+        WriteSettings()
         Using reader As New FakeReader(), host = Start()
             reader.Accept()
             Assert.Equal("CONFIG AutoSet Session1 Dual_Target", reader.ReadLine())
@@ -25,7 +25,7 @@ Public Class SettingsTests
 
     <Fact>
     Public Sub ASettingsFileThatCannotBeParsedIsMovedAsideAndTheDefaultsWritten()
-        WriteSettings("Impinj_Reader_Address", "127.0.0.1", "HostServerPort", "abc")
+        WriteSettings("HostServerPort", "abc")
         ' Only App's shared constructor runs: the window would point the reader at the default address.
         Using host As New ProgramHost()
             host.Program.LoadSettings()
@@ -39,7 +39,7 @@ Public Class SettingsTests
 
     <Fact>
     Public Sub ExitClosesTheWindowAndShutsTheReaderDown()
-        WriteSettings("Impinj_Reader_Address", "127.0.0.1")
+        WriteSettings()
         Using reader As New FakeReader(), host = Start()
             reader.Accept()
             Assert.True(WaitFor(Function() host.Program.Label("lblReaderState") = "State: Scanning on DarkGreen"))
@@ -53,7 +53,7 @@ Public Class SettingsTests
     <InlineData(True)>
     <InlineData(False)>
     Public Sub VerboseLoggingDecidesWhetherDiagnosticMessagesShow(ByVal verbose As Boolean)
-        WriteSettings("Impinj_Reader_Address", "127.0.0.1", "VerboseLoggingEnabled", verbose.ToString())
+        WriteSettings("VerboseLoggingEnabled", verbose.ToString())
         Using reader As New FakeReader(), host = Start()
             reader.Accept()
             Assert.True(WaitFor(Function() host.Program.Label("lblReaderStatus") = "Reader: Connected on LimeGreen"))
