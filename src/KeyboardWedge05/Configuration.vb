@@ -124,7 +124,7 @@ Public Class AppConfig
         DNS_2 = DFLT_DNS_IP
         HostServerIPAdrs = DFLT_HOST_IP
         HostServerPort = DFLT_HOST_PORT
-        TransferScanTimeout_sec = DFLT_XFR_SCAN_TIMEOUT_MS
+        TransferScanTimeout_sec = DFLT_XFR_SCAN_TIMEOUT_MS \ 1000
         Impinj_Reader_Address = DFLT_READER_ADRS
         RFID_ReaderMode = DFLT_READER_MODE
         RFID_SearchMode = DFLT_READER_SEARCH_MODE
