@@ -6,7 +6,7 @@ Public Class ReaderTests
     <Fact>
     Public Sub ConnectsOnceTheReaderListensAndSendsTheConfiguration()
         WriteSettings("RFID_ReaderMode", "NoSuchMode", "RFID_Session", "Session2",
-                      "RFID_SearchMode", "Single_Target", "Ant1TxPower_dBm", "25.5", "Ant1RxSens_dBm", "60")
+                      "RFID_SearchMode", "Single_Target", "Ant1TxPower_dBm", "25.5", "Ant1RxSens_dBm", "-60")
         Using host = Start()
             Assert.True(WaitFor(Function() host.Program.Label("lblReaderStatus") IsNot Nothing))
             Thread.Sleep(1000)

@@ -14,7 +14,7 @@ Public Class SettingsTests
         Dim settings = File.ReadAllText(SettingsFile)
         Assert.Contains("<add key=""RFID_ReaderMode"" value=""AutoSet"" />", settings)
         Assert.Contains("<add key=""HostServerPort"" value=""14221"" />", settings)
-        Assert.Contains("<add key=""Ant1RxSens_dBm"" value=""70"" />", settings)
+        Assert.Contains("<add key=""Ant1RxSens_dBm"" value=""-70"" />", settings)
         Assert.Contains("<add key=""TransferScanTimeout_sec"" value=""60"" />", settings)
 
         File.WriteAllText(SettingsFile, settings.Replace("value=""AutoSet""", "value=""MaxThroughput"""))

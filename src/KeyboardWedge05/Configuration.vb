@@ -28,8 +28,7 @@ Public Class AppConfig
     Const DFLT_READER_SESSION As String = "Session1"
 
     Const DFLT_ANT_TX_PWR As Double = 22.0#
-    ' A positive magnitude: frmMain negates it, so 70 sets the reader to -70 dBm.
-    Const DFLT_ANT_RX_SENS As Integer = 70
+    Const DFLT_ANT_RX_SENS As Integer = -70
 
     Const DFLT_COM_PORT As String = "COM1"
 

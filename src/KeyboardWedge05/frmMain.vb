@@ -96,9 +96,9 @@ Public Class frmMain
         ' Mode, session and search mode must be applied before Start.
         mReader.SetRFIDConfig(RFIDMode.ReaderMode, RFIDMode.Session, RFIDMode.SearchMode)
         mReader.ClearAntennaConfiguration()
-        ' The configured sensitivity is a positive magnitude and is negated here, e.g. 70 becomes
-        ' -70 dBm. Clearing first leaves antenna 1 as the only one set by this code.
-        mReader.SetAntennaConfiguration(1, True, App.Configuration.Ant1TxPower_dBm, -(App.Configuration.Ant1RxSens_dBm))
+        ' The configured sensitivity is already in dBm, e.g. -70, and is passed on as it is.
+        ' Clearing first leaves antenna 1 as the only one set by this code.
+        mReader.SetAntennaConfiguration(1, True, App.Configuration.Ant1TxPower_dBm, App.Configuration.Ant1RxSens_dBm)
 
         ' Handlers are attached before Start so the first connection and state events are not
         ' missed.
