@@ -215,6 +215,7 @@ Public Class frmMain
 
             End If
         Catch ex As Exception
+            AppLogger.LogMsg(LogLevel.Err, "Handle_Reader_Status_Changed: {0}", ex.Message)
         End Try
     End Sub
     Private Sub Handle_Reader_Tags_Observed(ByVal sender As Object, ByVal tagActivities As System.Collections.ArrayList)
