@@ -11,7 +11,7 @@ Public Class frmMain
 
     Dim mReader As LLRPControl_New
     Protected ReaderIsConnected As Boolean = False
-    Protected HandleReaderConnectionStatusChangedWasConnected As Boolean
+    Protected ReaderWasConnected As Boolean
     Protected ReaderCtrlState As LLRPControl_New.CtrlState = LLRPControl_New.CtrlState.Initializing
 
     Private Sub frmMain_Load(sender As Object, e As EventArgs) Handles Me.Load
@@ -155,13 +155,13 @@ Public Class frmMain
                     Me.lblReaderStatus.ForeColor = System.Drawing.Color.Black
                     ' This stays True once set, so a later disconnect can be told apart from never
                     ' having connected at startup.
-                    HandleReaderConnectionStatusChangedWasConnected = True
+                    ReaderWasConnected = True
                 Else
                     Me.lblReaderStatus.Text = System.String.Format(Me.lblReaderStatus.Tag.ToString(), "Disconnected")
                     Me.lblReaderStatus.BackColor = System.Drawing.Color.Red
                     Me.lblReaderStatus.ForeColor = System.Drawing.Color.White
-                    If HandleReaderConnectionStatusChangedWasConnected Then
-                        AppLogger.LogMsg(LogLevel.Diagnostic, "HandleReaderConnectionStatusChangedWasConnected: {0}", HandleReaderConnectionStatusChangedWasConnected.ToString)
+                    If ReaderWasConnected Then
+                        AppLogger.LogMsg(LogLevel.Diagnostic, "ReaderWasConnected: {0}", ReaderWasConnected.ToString)
                     End If
                 End If
 
