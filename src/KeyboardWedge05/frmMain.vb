@@ -112,7 +112,7 @@ Public Class frmMain
     ''' <summary>
     ''' Any exception here ends the cleanup early and silently, and the form still closes.
     ''' </summary>
-    Private Sub FormClosing_Handler(ByVal e As Object, ByVal q As System.Windows.Forms.FormClosingEventArgs) Handles MyBase.FormClosing
+    Private Sub FormClosing_Handler(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosingEventArgs) Handles MyBase.FormClosing
         Try
 
             'ShutDown Reader
